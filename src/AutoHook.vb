@@ -63,6 +63,8 @@ Module AutoHook
                 ' "Vendor", the folder "Product", the versions R23.1 and R24.0, and the loader
                 ' infDir\bin\loader.dll.
                 tokens = New List(Of String)(hookLine.Split("|"c))
+                ' A blank line, or one with fewer than four fields, is skipped.
+                If tokens.Count < 4 Then Continue For
                 brxTokens = New List(Of String)(tokens(2).Split(","c))
                 hookAppName = tokens(0)
                 hookFolder = tokens(1)
@@ -161,6 +163,7 @@ Module AutoHook
                                                             ' left untouched, and the value is never created
                                                             ' here.
                                                             Dim profileskey As RegistryKey = valueKey.OpenSubKey("Profiles")
+                                                            If profileskey Is Nothing Then Continue For
                                                             For Each profileName In profileskey.GetSubKeyNames()
                                                                 Dim Profilekey = profileskey.OpenSubKey(profileName)
                                                                 Dim ProfileVariableKey = Profilekey.OpenSubKey("Variables", True)
@@ -358,7 +361,7 @@ Module AutoHook
                                         ' commas as in the other branches.
                                         hook_loader_productname_version = tokens(2)
                                         appbusuiteInstall = hook_loader_productname_version.Replace("*", "")
-                                        If nameTokens(1).StartsWith(appbusuiteInstall) Then
+                                        If nameTokens.Count > 1 AndAlso nameTokens(1).StartsWith(appbusuiteInstall) Then
                                             appPlatform = rootApp.OpenSubKey(appSubValueName)
                                             valueNames = New List(Of String)(appPlatform.GetSubKeyNames())
                                             ' Applications must exist before the writable open

@@ -120,7 +120,7 @@ Public Class AutoHookTests
     <Fact>
     Public Sub SilentAddWritesTheLoaderKeyAndTrustsTheFolder()
         Dim key = Release("R24.0\acad-1:409", "c:\x")
-        WriteInf("Autodesk|" & own & "|R24.0|bin\loader.dll")
+        WriteInf("", "Autodesk|" & own & "|R24.0", "Autodesk|" & own & "|R24.0|bin\loader.dll")
         Run("/a")
         AssertHook(key)
         Assert.Equal("c:\x;" & folder, Trusted(key))
@@ -174,7 +174,10 @@ Public Class AutoHookTests
         Dim semicolon = Release("R24.1\acad-1:409", ";")
         Dim older = Release("R18.2\acad-1:409", "c:\x")
         Dim none = Release("R24.2\acad-1:409")
-        WriteInf("Autodesk|" & own & "|R24.0,R24.1,R18.2,R24.2|bin\loader.dll")
+        Dim noProfiles = "Autodesk\" & own & "\R24.3\acad-1:409"
+        Make(noProfiles & "\Applications")
+        Make(noProfiles & "\Other")
+        WriteInf("Autodesk|" & own & "|R24.0,R24.1,R18.2,R24.2,R24.3|bin\loader.dll")
         Run("/a")
         Run("/a")
         Assert.Equal("c:\x;" & folder, Trusted(appended))
@@ -183,6 +186,7 @@ Public Class AutoHookTests
         Assert.Equal("c:\x", Trusted(older))
         AssertHook(none)
         Assert.Null(Trusted(none))
+        AssertHook(noProfiles)
     End Sub
 
     <Fact>
@@ -212,11 +216,13 @@ Public Class AutoHookTests
         Make(own & "\prod 2021")
         Make(own & "\prod 2019")
         Make(own & "\other 2021")
+        Make(own & "\prod")
         WriteInf(own & "|prod*|202*|bin\loader.dll")
         Run("/a")
         AssertHook(own & "\prod 2021")
         Assert.False(Exists(own & "\prod 2019\Applications"))
         Assert.False(Exists(own & "\other 2021\Applications"))
+        Assert.False(Exists(own & "\prod\Applications"))
     End Sub
 
     <Fact>
