@@ -9,16 +9,15 @@ Imports System.Text
 ''' </summary>
 Module AutoHook
     Sub Main()
-        Dim infDir, infFileName, hookDesc, hookInfLine, hookAppName, hook_loader_productname_version, hookFileName, hookFolder, hookAppPath, hookKeyValue As String
-        Dim subkeyName, applicationKeyPath, hookapp, appsubvalue As String
-        Dim tokens, infText, pathTokens, brxTokens, nameTokens As List(Of String)
+        Dim infDir, infFileName, hookDesc, hookKeyName, hookAppName, hook_loader_productname_version, hookFileName, hookFolder, hookAppPath, hookKeyValue As String
+        Dim subkeyName, applicationKeyPath, hookapp, versionName As String
+        Dim tokens, infText, versionNames, versionTokens, nameTokens As List(Of String)
         Dim subValueNames As List(Of String)
-        Dim rootApp, appPlatform, hookKey, appKey, valueKey, subAppKey, tpsubkey As RegistryKey
+        Dim rootApp, appPlatform, hookKey, appKey, valueKey, subAppKey, applicationsKey As RegistryKey
         Dim appValueNames, appSubValueNames, valueNames As List(Of String)
-        Dim subsubKey As RegistryKey
         Dim versionNum As Single
         Dim profileName, tpValue As String
-        Dim appbusuiteName, appbusuiteInstall As String
+        Dim versionPrefix As String
         Dim infoCounter As Integer
         Dim command_line_arg As String = ""
         Dim USER_APPLICATIONS As String = "Applications"
@@ -46,7 +45,7 @@ Module AutoHook
 
             Using infData As New StreamReader(infFileName, System.Text.Encoding.Default)
 
-                hookInfLine = infData.ReadLine()
+                hookKeyName = infData.ReadLine()
 
                 hookDesc = infData.ReadLine()
 
@@ -65,7 +64,7 @@ Module AutoHook
                 tokens = New List(Of String)(hookLine.Split("|"c))
                 ' A blank line, or one with fewer than four fields, is skipped.
                 If tokens.Count < 4 Then Continue For
-                brxTokens = New List(Of String)(tokens(2).Split(","c))
+                versionTokens = New List(Of String)(tokens(2).Split(","c))
                 hookAppName = tokens(0)
                 hookFolder = tokens(1)
                 hookAppPath = tokens(3)
@@ -85,7 +84,7 @@ Module AutoHook
                             If Not (rootApp Is Nothing) Then
                                 appPlatform = rootApp.OpenSubKey(hookFolder)
                                 If Not (appPlatform Is Nothing) Then
-                                    For Each hookAppVersion In brxTokens
+                                    For Each hookAppVersion In versionTokens
                                         subAppKey = appPlatform.OpenSubKey(hookAppVersion)
                                         If Not (subAppKey Is Nothing) Then
                                             For Each subkeyname In subAppKey.GetSubKeyNames()
@@ -93,18 +92,18 @@ Module AutoHook
                                                 ' processed in this branch. Other subkeys under the
                                                 ' version key are ignored.
                                                 If subkeyname.Contains(":") Then
-                                                    tpsubkey = Nothing
+                                                    applicationsKey = Nothing
                                                     valueKey = subAppKey.OpenSubKey(subkeyname)
                                                     subValueNames = New List(Of String)(valueKey.GetSubKeyNames())
                                                     If subValueNames.Contains(USER_APPLICATIONS) Then
-                                                        tpsubkey = valueKey.OpenSubKey(USER_APPLICATIONS)
+                                                        applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS)
                                                     Else
                                                         ' A missing Applications subkey is created only when
                                                         ' this key already has more than one subkey.
-                                                        ' Otherwise tpsubkey stays Nothing and the key is
+                                                        ' Otherwise applicationsKey stays Nothing and the key is
                                                         ' left alone.
                                                         If subValueNames.Count > 1 Then
-                                                            tpsubkey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
+                                                            applicationsKey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
                                                         End If
                                                     End If
 
@@ -113,15 +112,15 @@ Module AutoHook
                                                     ' nor created is skipped entirely. That means no
                                                     ' loader entry and no trusted path change, because
                                                     ' the version check below sits inside this block.
-                                                    If Not tpsubkey Is Nothing Then
-                                                        hookKey = tpsubkey.OpenSubKey(hookInfLine, True)
+                                                    If Not applicationsKey Is Nothing Then
+                                                        hookKey = applicationsKey.OpenSubKey(hookKeyName, True)
                                                         If command_line_arg = "" Or command_line_arg = "/a" Then
                                                             If (hookKey Is Nothing) Then
                                                                 ' The Applications key was opened read-only above,
                                                                 ' so it is reopened writable before a subkey is
                                                                 ' created under it.
-                                                                tpsubkey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
-                                                                hookKey = tpsubkey.CreateSubKey(hookInfLine)
+                                                                applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                                hookKey = applicationsKey.CreateSubKey(hookKeyName)
                                                             Else
                                                                 ' An existing loader key is emptied of all its
                                                                 ' values before the four values below are written.
@@ -140,10 +139,10 @@ Module AutoHook
                                                         Else
                                                             If command_line_arg = "/r" Then
                                                                 If Not hookKey Is Nothing Then
-                                                                    tpsubkey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                                    applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
                                                                     ' This removes the loader key together with any
                                                                     ' subkeys it has.
-                                                                    tpsubkey.DeleteSubKeyTree(hookInfLine)
+                                                                    applicationsKey.DeleteSubKeyTree(hookKeyName)
                                                                 End If
                                                             End If
                                                         End If
@@ -234,36 +233,36 @@ Module AutoHook
                             If Not rootApp Is Nothing Then
                                 appPlatform = rootApp.OpenSubKey(hookFolder)
                                 If Not appPlatform Is Nothing Then
-                                    For Each hookAppVersion In brxTokens
-                                        pathTokens = New List(Of String)
-                                        appbusuiteName = hookAppVersion.Replace("*", "")
+                                    For Each hookAppVersion In versionTokens
+                                        versionNames = New List(Of String)
+                                        versionPrefix = hookAppVersion.Replace("*", "")
 
                                         appValueNames = New List(Of String)(appPlatform.GetSubKeyNames())
                                         For Each appValueName In appValueNames
-                                            If appValueName.StartsWith(appbusuiteName) Then
-                                                pathTokens.Add(appValueName)
+                                            If appValueName.StartsWith(versionPrefix) Then
+                                                versionNames.Add(appValueName)
                                             End If
                                         Next
 
-                                        For Each appsubvalue In pathTokens
-                                            subAppKey = appPlatform.OpenSubKey(appsubvalue)
+                                        For Each versionName In versionNames
+                                            subAppKey = appPlatform.OpenSubKey(versionName)
                                             If Not subAppKey Is Nothing Then
                                                 For Each subkeyname In subAppKey.GetSubKeyNames()
-                                                    subsubKey = Nothing
+                                                    applicationsKey = Nothing
                                                     valueKey = subAppKey.OpenSubKey(subkeyname)
                                                     subValueNames = New List(Of String)(valueKey.GetSubKeyNames())
                                                     If subValueNames.Contains(USER_APPLICATIONS) Then
-                                                        subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS)
+                                                        applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS)
                                                     Else
-                                                        subsubKey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
+                                                        applicationsKey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
                                                     End If
 
-                                                    If Not subsubKey Is Nothing Then
-                                                        hookKey = subsubKey.OpenSubKey(hookInfLine, True)
+                                                    If Not applicationsKey Is Nothing Then
+                                                        hookKey = applicationsKey.OpenSubKey(hookKeyName, True)
                                                         If command_line_arg = "" Or command_line_arg = "/a" Then
                                                             If (hookKey Is Nothing) Then
-                                                                subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
-                                                                hookKey = subsubKey.CreateSubKey(hookInfLine)
+                                                                applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                                hookKey = applicationsKey.CreateSubKey(hookKeyName)
                                                             Else
                                                                 For Each hookKeyValue In hookKey.GetValueNames()
                                                                     hookKey.DeleteValue(hookKeyValue)
@@ -277,8 +276,8 @@ Module AutoHook
                                                         Else
                                                             If command_line_arg = "/r" Then
                                                                 If Not hookKey Is Nothing Then
-                                                                    subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
-                                                                    subsubKey.DeleteSubKeyTree(hookInfLine)
+                                                                    applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                                    applicationsKey.DeleteSubKeyTree(hookKeyName)
                                                                 End If
                                                             End If
                                                         End If
@@ -299,25 +298,25 @@ Module AutoHook
                                 appPlatform = rootApp.OpenSubKey(hookFolder)
 
                                 If Not appPlatform Is Nothing Then
-                                    For Each hookAppVersion In brxTokens
+                                    For Each hookAppVersion In versionTokens
                                         subAppKey = appPlatform.OpenSubKey(hookAppVersion)
                                         If Not subAppKey Is Nothing Then
                                             For Each subkeyname In subAppKey.GetSubKeyNames()
-                                                subsubKey = Nothing
+                                                applicationsKey = Nothing
                                                 valueKey = subAppKey.OpenSubKey(subkeyname)
                                                 subValueNames = New List(Of String)(valueKey.GetSubKeyNames())
                                                 If subValueNames.Contains(USER_APPLICATIONS) Then
-                                                    subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS)
+                                                    applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS)
                                                 Else
-                                                    subsubKey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
+                                                    applicationsKey = subAppKey.OpenSubKey(subkeyname, True).CreateSubKey(USER_APPLICATIONS)
                                                 End If
 
-                                                If Not subsubKey Is Nothing Then
-                                                    hookKey = subsubKey.OpenSubKey(hookInfLine, True)
+                                                If Not applicationsKey Is Nothing Then
+                                                    hookKey = applicationsKey.OpenSubKey(hookKeyName, True)
                                                     If command_line_arg = "" Or command_line_arg = "/a" Then
                                                         If (hookKey Is Nothing) Then
-                                                            subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
-                                                            hookKey = subsubKey.CreateSubKey(hookInfLine)
+                                                            applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                            hookKey = applicationsKey.CreateSubKey(hookKeyName)
                                                         Else
                                                             For Each hookKeyValue In hookKey.GetValueNames()
                                                                 hookKey.DeleteValue(hookKeyValue)
@@ -331,8 +330,8 @@ Module AutoHook
                                                     Else
                                                         If command_line_arg = "/r" Then
                                                             If Not hookKey Is Nothing Then
-                                                                subsubKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
-                                                                subsubKey.DeleteSubKeyTree(hookInfLine)
+                                                                applicationsKey = valueKey.OpenSubKey(USER_APPLICATIONS, True)
+                                                                applicationsKey.DeleteSubKeyTree(hookKeyName)
                                                             End If
                                                         End If
                                                     End If
@@ -360,8 +359,8 @@ Module AutoHook
                                         ' Here the third field is taken whole; it is not split on
                                         ' commas as in the other branches.
                                         hook_loader_productname_version = tokens(2)
-                                        appbusuiteInstall = hook_loader_productname_version.Replace("*", "")
-                                        If nameTokens.Count > 1 AndAlso nameTokens(1).StartsWith(appbusuiteInstall) Then
+                                        versionPrefix = hook_loader_productname_version.Replace("*", "")
+                                        If nameTokens.Count > 1 AndAlso nameTokens(1).StartsWith(versionPrefix) Then
                                             appPlatform = rootApp.OpenSubKey(appSubValueName)
                                             valueNames = New List(Of String)(appPlatform.GetSubKeyNames())
                                             ' Applications must exist before the writable open
@@ -383,10 +382,10 @@ Module AutoHook
                                                 subAppKey = rootApp.CreateSubKey(USER_APPLICATIONS)
                                             End If
 
-                                            hookKey = subAppKey.OpenSubKey(hookInfLine, True)
+                                            hookKey = subAppKey.OpenSubKey(hookKeyName, True)
                                             If command_line_arg = "" Or command_line_arg = "/a" Then
                                                 If (hookKey Is Nothing) Then
-                                                    hookKey = subAppKey.CreateSubKey(hookInfLine)
+                                                    hookKey = subAppKey.CreateSubKey(hookKeyName)
                                                 Else
                                                     For Each hookKeyValue In hookKey.GetValueNames()
                                                         hookKey.DeleteValue(hookKeyValue)
@@ -400,7 +399,7 @@ Module AutoHook
                                             Else
                                                 If command_line_arg = "/r" Then
                                                     If Not hookKey Is Nothing Then
-                                                        subAppKey.DeleteSubKeyTree(hookInfLine)
+                                                        subAppKey.DeleteSubKeyTree(hookKeyName)
                                                     End If
                                                 End If
                                             End If
