@@ -9,7 +9,7 @@ Imports System.Text
 ''' </summary>
 Module AutoHook
     Sub Main()
-        Dim infDir, infFileName, hookDesc, hookKeyName, hookAppName, hook_loader_productname_version, hookFileName, hookFolder, hookAppPath, hookKeyValue As String
+        Dim infDir, infFileName, hookDesc, hookKeyName, hookAppName, hookFileName, hookFolder, hookAppPath, hookKeyValue As String
         Dim subkeyName, applicationKeyPath, hookapp, versionName As String
         Dim tokens, infText, versionNames, versionTokens, nameTokens As List(Of String)
         Dim subValueNames As List(Of String)
@@ -154,7 +154,7 @@ Module AutoHook
                                                         ' path step, "R18.2" gives 18.2 and skips it, and a
                                                         ' token with nothing numeric after the first
                                                         ' character gives 0.
-                                                        versionNum = CSng(Val(hookAppVersion.Substring(1)))
+                                                        versionNum = Val(hookAppVersion.Substring(1))
                                                         If versionNum >= 19.1 Then
                                                             ' The trusted path step runs for both add and
                                                             ' remove, once per profile. Profiles without a
@@ -358,8 +358,7 @@ Module AutoHook
                                         nameTokens = New List(Of String)(appSubValueName.Split(" "c))
                                         ' Here the third field is taken whole; it is not split on
                                         ' commas as in the other branches.
-                                        hook_loader_productname_version = tokens(2)
-                                        versionPrefix = hook_loader_productname_version.Replace("*", "")
+                                        versionPrefix = tokens(2).Replace("*", "")
                                         If nameTokens.Count > 1 AndAlso nameTokens(1).StartsWith(versionPrefix) Then
                                             appPlatform = rootApp.OpenSubKey(appSubValueName)
                                             valueNames = New List(Of String)(appPlatform.GetSubKeyNames())
