@@ -75,8 +75,8 @@ Module AutoHook
                 If File.Exists(hookFileName) Then
                     ' The vendor match ignores case. The registry lookups use the name as written
                     ' in the file.
-                    select case hookAppName.ToUpper
-                        case "AUTODESK"
+                    Select Case hookAppName.ToUpper
+                        Case "AUTODESK"
                             ' Keys under HKCU\Software are opened read-only here. Every write
                             ' further down first reopens the needed key with the writable flag.
                             appKey = Registry.CurrentUser.OpenSubKey("Software\")
